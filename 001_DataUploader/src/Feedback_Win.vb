@@ -93,7 +93,7 @@ Public Class Feedback_Win
     Private Sub Send_Btn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Send_Btn.Click
         ' The body puts the name, version and CompInfo ahead of the feedback, each followed by a
         ' blank line.
-        Dim SendData As New Uploader(_AppInitials + " Feedback", _AppName + " " + _AppVersion + vbCrLf + vbCrLf + "Feedback from " + _CompInfo + vbCrLf + vbCrLf + Me.Feedback_RTB.Text)
+        Call New Data_Uploader_Eng().SendData(_AppInitials + " Feedback", _AppName + " " + _AppVersion + vbCrLf + vbCrLf + "Feedback from " + _CompInfo + vbCrLf + vbCrLf + Me.Feedback_RTB.Text)
 
         Form.Close()
     End Sub
