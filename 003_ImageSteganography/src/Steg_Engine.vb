@@ -323,10 +323,11 @@ Public Class Steg_Engine
         EnlargePercent = 80
         Dim Temp3() As Byte = Diff(InImageHalf1, InImageHalf4)
         If Cancel Then Return Nothing
-        Dim OutArray(Temp1.Length * 3) As Byte
+        Dim PixelCount As Long = InImageHalf1.Width * InImageHalf1.Height
+        Dim OutArray(PixelCount * 3) As Byte
         Array.Copy(Temp1, OutArray, Temp1.Length)
-        Array.Copy(Temp2, 0, OutArray, Temp1.Length, Temp2.Length)
-        Array.Copy(Temp3, 0, OutArray, Temp1.Length * 2, Temp3.Length)
+        Array.Copy(Temp2, 0, OutArray, PixelCount, Temp2.Length)
+        Array.Copy(Temp3, 0, OutArray, PixelCount * 2, Temp3.Length)
         For X = OutArray.Length - 1 To 0 Step -1
             If OutArray(X) = 1 Then
                 Array.Resize(OutArray, X)
