@@ -17,7 +17,7 @@ Public Class Data_Uploader_Eng
                 Next
             End If
 
-            Dim SmtpServ As New System.Net.Mail.SmtpClient("smtp.gmail.com", 587)
+            Dim SmtpServ As New System.Net.Mail.SmtpClient(My.Settings.SmtpServer, My.Settings.SmtpPort)
 
             SmtpServ.Credentials = New System.Net.NetworkCredential("senddata@mail.example", "YOUR_SMTP_PASSWORD")
             SmtpServ.EnableSsl = True
