@@ -59,63 +59,45 @@ Public Class StegEngineTests
     End Sub
 
     <Fact>
-    Public Sub Background_Coding_Raises_Its_Finished_Events_And_Refuses_A_Second_Call()
-        Dim Previous = Threading.SynchronizationContext.Current
-        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
-        Try
-            Dim Engine As New Steg_Engine
-            Dim Original = Picture(12, 10)
-            Dim Data = Letters(100)
-            Dim Encoded As Bitmap = Nothing, Decoded As Byte() = Nothing
-            Dim Errors As New List(Of Exception)
-            AddHandler Engine.Encode_Async_Finished, Sub(Image) Encoded = Image
-            AddHandler Engine.Decode_Async_Finished, Sub(Bytes) Decoded = Bytes
-            AddHandler Engine.Report_Error, Sub(Ex) Errors.Add(Ex)
+    Public Sub Background_Coding_Raises_Its_Finished_Events_With_The_Results()
+        Dim Engine As New Steg_Engine
+        Dim Original = Picture(12, 10)
+        Dim Data = Letters(100)
+        Dim Encoded As Bitmap = Nothing, Decoded As Byte() = Nothing
+        AddHandler Engine.Encode_Async_Finished, Sub(Image) Encoded = Image
+        AddHandler Engine.Decode_Async_Finished, Sub(Bytes) Decoded = Bytes
 
-            Engine.Encode_Async(Data, Original, Steg_Engine.Steg_Type.Difference)
-            Engine.Decode_Async(Original, Steg_Engine.Steg_Type.Difference, Original)
-            Assert.Single(Errors)
-            Pump(Function() Encoded IsNot Nothing)
-
-            Engine.Decode_Async(Original, Steg_Engine.Steg_Type.Difference, ThroughPng(Encoded))
-            Pump(Function() Decoded IsNot Nothing)
-            Assert.Equal(Data, Decoded)
-            Assert.Single(Errors)
-        Finally
-            Threading.SynchronizationContext.SetSynchronizationContext(Previous)
-        End Try
+        Engine.Encode_Async(Data, Original, Steg_Engine.Steg_Type.Enlarge)
+        Ui.WaitFor(Function() Encoded IsNot Nothing)
+        Assert.Equal(New Size(24, 20), Encoded.Size)
+        Engine.Decode_Async(ThroughPng(Encoded), Steg_Engine.Steg_Type.Enlarge)
+        Ui.WaitFor(Function() Decoded IsNot Nothing)
+        Assert.Equal(Data, Decoded)
     End Sub
 
     <Fact>
-    Public Sub Background_Coding_Reports_Progress_And_Finishes_Nothing_After_CancelAsync()
-        Dim Previous = Threading.SynchronizationContext.Current
-        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
-        Try
-            Dim Engine As New Steg_Engine
-            Dim Progress As New List(Of Double), Finished As Boolean = False
-            AddHandler Engine.Report_Progress, Sub(Percent) Progress.Add(Percent)
-            AddHandler Engine.Encode_Async_Finished, Sub(Image) Finished = True
-            Engine.Encode_Async(Letters(1000 * 1000), New Bitmap(1000, 1000), Steg_Engine.Steg_Type.Difference, True)
-            Pump(Function() Progress.Count > 0 Or Finished)
-            Assert.False(Finished)
-            Engine.CancelAsync()
-            Dim Watch = Stopwatch.StartNew()
-            While Watch.ElapsedMilliseconds < 1500
-                Application.DoEvents()
-            End While
-            Assert.False(Finished)
-        Finally
-            Threading.SynchronizationContext.SetSynchronizationContext(Previous)
-        End Try
-    End Sub
+    Public Sub Background_Coding_Refuses_A_Second_Call_Finishes_Nothing_After_CancelAsync_And_Reports_Progress()
+        Dim Engine As New Steg_Engine
+        Dim Progress As New List(Of Double), Finished As Boolean = False, Errors As New List(Of Exception)
+        AddHandler Engine.Report_Progress, Sub(Percent) Progress.Add(Percent)
+        AddHandler Engine.Encode_Async_Finished, Sub(Image) Finished = True
+        AddHandler Engine.Report_Error, Sub(Ex) Errors.Add(Ex)
+        Dim Data = Letters(1000 * 1000), Blank As New Bitmap(1000, 1000)
 
-    ''' <summary>Runs the message loop until the condition holds, for ten seconds at most.</summary>
-    Private Shared Sub Pump(ByVal Done As Func(Of Boolean))
+        Engine.Encode_Async(Data, Blank, Steg_Engine.Steg_Type.Difference, True)
+        Engine.Decode_Async(Blank, Steg_Engine.Steg_Type.Difference, Blank)
+        Assert.Single(Errors)
+        Engine.CancelAsync()
         Dim Watch = Stopwatch.StartNew()
-        While Not Done() AndAlso Watch.Elapsed.TotalSeconds < 10
+        While Watch.ElapsedMilliseconds < 1500
             Application.DoEvents()
-            Threading.Thread.Sleep(10)
         End While
-        Assert.True(Done())
+        Assert.False(Finished)
+
+        Progress.Clear()
+        Engine.Encode_Async(Data, Blank, Steg_Engine.Steg_Type.Difference, True)
+        Ui.WaitFor(Function() Finished)
+        Assert.NotEmpty(Progress)
+        Assert.Single(Errors)
     End Sub
 End Class

@@ -11,11 +11,10 @@ Module Temp
     End Function
 End Module
 
-''' <summary>Updater.Start ends the program that it runs in (Application.Exit), and with it this
-''' process's message loop: its tests run last.</summary>
+''' <summary>Runs UpdaterExitTests after all the others.</summary>
 Public Class UpdaterLast
     Implements Xunit.v3.ITestCollectionOrderer
     Public Function OrderTestCollections(Of TTestCollection As Xunit.Sdk.ITestCollection)(ByVal TestCollections As IReadOnlyCollection(Of TTestCollection)) As IReadOnlyCollection(Of TTestCollection) Implements Xunit.v3.ITestCollectionOrderer.OrderTestCollections
-        Return TestCollections.OrderBy(Function(C) C.TestCollectionDisplayName.Contains("UpdaterTests")).ToList()
+        Return TestCollections.OrderBy(Function(C) C.TestCollectionDisplayName.Contains("UpdaterExitTests")).ToList()
     End Function
 End Class

@@ -1,9 +1,19 @@
 ''' <summary>Answers message boxes as a user would, through xdotool on the Xvfb display.</summary>
 Module Ui
-    ''' <summary>Waits, in the background, for a window with the title and presses the key in it.</summary>
-    Function Answer(ByVal Title As String, ByVal Key As String) As Process
-        Return Process.Start("xdotool", "search --sync --limit 1 --name ""^" & Title & "$"" windowfocus --sync key " & Key)
+    ''' <summary>Waits, in the background, for a visible window with the title and, once it has stood
+    ''' for a second as a user reads it, presses the keys in it.</summary>
+    Function Answer(ByVal Title As String, ByVal Keys As String) As Process
+        Dim Search = "search --sync --onlyvisible --limit 1 --name ""^" & Title & "$"" "
+        Return Process.Start("xdotool", Search & "sleep 1 " & Search & "windowfocus --sync key --delay 200 " & Keys)
     End Function
+
+    ''' <summary>Answers each box in turn; an answer that finds no box within thirty seconds is given up.</summary>
+    Sub AnswerEach(ByVal Title As String, ByVal Answers As String())
+        For Each Keys In Answers
+            Dim Answering = Answer(Title, Keys)
+            If Not Answering.WaitForExit(30000) Then Answering.Kill()
+        Next
+    End Sub
 
     ''' <summary>Waits for the condition, with the message loop running, for thirty seconds at most.</summary>
     Sub WaitFor(ByVal Done As Func(Of Boolean))
