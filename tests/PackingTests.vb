@@ -19,6 +19,19 @@ Public Class PackingTests
     End Sub
 
     <Fact>
+    Public Sub Data_Compiler_Says_Array_Full_At_The_1001st_Array_And_Adds_Nothing()
+        Dim Packer As New Data_Compiler
+        For i = 1 To 1000
+            Packer.AddData(New Byte() {1})
+        Next
+        Dim Answering = Ui.Answer("ImageSteganography", "space")
+        Packer.AddData(New Byte() {2})
+        Assert.True(Answering.WaitForExit(30000))
+        Assert.Equal(1000, Packer.GetLength())
+        Assert.Equal(1000L, Packer.TotalLength())
+    End Sub
+
+    <Fact>
     Public Sub Dir_Compiler_Packs_A_Folder_To_A_File_And_Unpacks_The_Same_Tree()
         Dim Root = Temp.NewFolder()
         Dim Source = Root & "source\"

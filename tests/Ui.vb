@@ -7,11 +7,13 @@ Module Ui
         Return Process.Start("xdotool", Search & "sleep 1 " & Search & "windowfocus --sync key --delay 200 " & Keys)
     End Function
 
-    ''' <summary>Answers each box in turn; an answer that finds no box within thirty seconds is given up.</summary>
+    ''' <summary>Answers each box in turn; fails when one does not come within thirty seconds.</summary>
     Sub AnswerEach(ByVal Title As String, ByVal Answers As String())
         For Each Keys In Answers
             Dim Answering = Answer(Title, Keys)
-            If Not Answering.WaitForExit(30000) Then Answering.Kill()
+            Dim Answered = Answering.WaitForExit(30000)
+            If Not Answered Then Answering.Kill()
+            Assert.True(Answered)
         Next
     End Sub
 

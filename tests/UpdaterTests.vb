@@ -2,38 +2,58 @@ Imports Image_Steganography
 
 Public Class UpdaterTests
 
-    ''' <summary>Serves the folder over HTTP on localhost with Python's own http.server.</summary>
-    Friend Shared Function Serve(ByVal Folder As String, ByRef Port As Integer) As Process
+    ''' <summary>Packs Root\package with Dir_Compiler into Root\served, writes the version file that
+    ''' names it, serves Root\served on localhost with Python's own http.server and returns the
+    ''' version file's URL. The server is stopped with the test process's end or by Kill.</summary>
+    Friend Shared Function Publish(ByVal Root As String, ByVal Version As String, ByRef Server As Process) As String
+        Directory.CreateDirectory(Root & "served")
+        Call New Dir_Compiler().CompileDirData(Root & "package\", Root & "served\package.dat")
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
-        Port = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
+        Dim Address = "http://localhost:" & CType(Listener.LocalEndpoint, Net.IPEndPoint).Port & "/"
         Listener.Stop()
-        Serve = Process.Start("/usr/bin/python3", "-m http.server " & Port & " --bind 127.0.0.1 --directory " & Folder)
+        File.WriteAllText(Root & "served\version.txt", Version & vbLf & Address & "package.dat" & vbLf)
+        Server = Process.Start("/usr/bin/python3", "-m http.server " & New Uri(Address).Port & " --bind 127.0.0.1 --directory " & Root & "served")
         Dim Watch = Stopwatch.StartNew()
         While Watch.Elapsed.TotalSeconds < 10
             Try
-                Call New Net.Sockets.TcpClient("127.0.0.1", Port).Close()
+                Call New Net.Sockets.TcpClient("127.0.0.1", New Uri(Address).Port).Close()
                 Exit While
             Catch ex As Net.Sockets.SocketException
                 Threading.Thread.Sleep(100)
             End Try
         End While
+        Return Address & "version.txt"
     End Function
 
     <Fact>
     Public Sub The_Same_Version_Says_It_Is_The_Latest_And_Downloads_Nothing_More()
         Dim Root = Temp.NewFolder()
-        Directory.CreateDirectory(Root & "served")
-        File.WriteAllText(Root & "served\package.dat", "never fetched")
-        Dim Port As Integer
-        Dim Server = Serve(Root & "served", Port)
+        Directory.CreateDirectory(Root & "package")
+        Dim Server As Process = Nothing
         Try
-            File.WriteAllText(Root & "served\version.txt", "1.0" & vbLf & "http://localhost:" & Port & "/package.dat" & vbLf)
-            Dim Answered = Ui.Answer("ImageSteganography", "space")
-            Call New Updater().Start(Root & "work\", "Demo", "http://localhost:" & Port & "/version.txt", "1.0")
-            Ui.WaitFor(Function() Answered.HasExited)
+            Dim VersionFile = Publish(Root, "1.0", Server)
+            Call New Updater().Start(Root & "work\", "Demo", VersionFile, "1.0")
+            Ui.AnswerEach("ImageSteganography", {"space"})
             Threading.Thread.Sleep(1000)
             Assert.Equal({"Ver.txt"}, Directory.GetFiles(Root & "work\Download").Select(Function(F) Path.GetFileName(F)))
+        Finally
+            Server.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub A_Package_Without_The_Setup_File_Is_Unpacked_And_Said_So()
+        Dim Root = Temp.NewFolder()
+        Directory.CreateDirectory(Root & "package")
+        File.WriteAllText(Root & "package\readme.txt", "no setup here")
+        Dim Server As Process = Nothing
+        Try
+            Dim VersionFile = Publish(Root, "2.0", Server)
+            Call New Updater().Start(Root & "work\", "Demo", VersionFile, "1.0")
+            ' Yes to the download, then OK to "Can't find the Setup file".
+            Ui.AnswerEach("ImageSteganography", {"space", "space"})
+            Assert.Equal("no setup here", File.ReadAllText(Root & "work\Unpack\readme.txt"))
         Finally
             Server.Kill()
         End Try
@@ -48,16 +68,13 @@ Public Class UpdaterExitTests
     Public Sub A_Newer_Version_Is_Downloaded_Unpacked_And_Its_Setup_Started_With_UPDT()
         Dim Root = Temp.NewFolder()
         Directory.CreateDirectory(Root & "package")
-        Directory.CreateDirectory(Root & "served")
         File.Copy(AppDomain.CurrentDomain.BaseDirectory & "FakeSetup.exe", Root & "package\Demo Setup.exe")
-        Call New Dir_Compiler().CompileDirData(Root & "package\", Root & "served\package.dat")
-        Dim Port As Integer
-        Dim Server = UpdaterTests.Serve(Root & "served", Port)
+        Environment.SetEnvironmentVariable("FAKE_SETUP_ARGS", Root & "args.txt")
+        Dim Server As Process = Nothing
         Try
-            File.WriteAllText(Root & "served\version.txt", "2.0" & vbLf & "http://localhost:" & Port & "/package.dat" & vbLf)
-            Environment.SetEnvironmentVariable("FAKE_SETUP_ARGS", Root & "args.txt")
-            Ui.Answer("ImageSteganography", "space")
-            Call New Updater().Start(Root & "work\", "Demo", "http://localhost:" & Port & "/version.txt", "1.0")
+            Dim VersionFile = UpdaterTests.Publish(Root, "2.0", Server)
+            Call New Updater().Start(Root & "work\", "Demo", VersionFile, "1.0")
+            Ui.AnswerEach("ImageSteganography", {"space"})
             Ui.WaitFor(Function() File.Exists(Root & "args.txt") AndAlso File.ReadAllText(Root & "args.txt") <> "")
             Assert.Equal("UPDT", File.ReadAllText(Root & "args.txt"))
             Assert.Equal(File.ReadAllBytes(Root & "package\Demo Setup.exe"), File.ReadAllBytes(Root & "work\Unpack\Demo Setup.exe"))
