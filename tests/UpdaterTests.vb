@@ -10,14 +10,15 @@ Public Class UpdaterTests
         Call New Dir_Compiler().CompileDirData(Root & "package\", Root & "served\package.dat")
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
-        Dim Address = "http://localhost:" & CType(Listener.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        Dim Port = CType(Listener.LocalEndpoint, Net.IPEndPoint).Port
         Listener.Stop()
+        Dim Address = "http://localhost:" & Port & "/"
         File.WriteAllText(Root & "served\version.txt", Version & vbLf & Address & "package.dat" & vbLf)
-        Server = Process.Start("/usr/bin/python3", "-m http.server " & New Uri(Address).Port & " --bind 127.0.0.1 --directory " & Root & "served")
+        Server = Process.Start("/usr/bin/python3", "-m http.server " & Port & " --bind 127.0.0.1 --directory " & Root & "served")
         Dim Watch = Stopwatch.StartNew()
         While Watch.Elapsed.TotalSeconds < 10
             Try
-                Call New Net.Sockets.TcpClient("127.0.0.1", New Uri(Address).Port).Close()
+                Call New Net.Sockets.TcpClient("127.0.0.1", Port).Close()
                 Exit While
             Catch ex As Net.Sockets.SocketException
                 Threading.Thread.Sleep(100)
