@@ -24,9 +24,9 @@ Public Class PackingTests
         For i = 1 To 1000
             Packer.AddData(New Byte() {1})
         Next
-        Dim Answering = Ui.Answer("ImageSteganography", "space")
+        Dim Answering = Task.Run(Sub() Ui.AnswerEach("ImageSteganography", {"space"}))
         Packer.AddData(New Byte() {2})
-        Assert.True(Answering.WaitForExit(30000))
+        Answering.Wait()
         Assert.Equal(1000, Packer.GetLength())
         Assert.Equal(1000L, Packer.TotalLength())
     End Sub

@@ -1,19 +1,30 @@
 ''' <summary>Answers message boxes as a user would, through xdotool on the Xvfb display.</summary>
 Module Ui
-    ''' <summary>Waits, in the background, for a visible window with the title and, once it has stood
-    ''' for a second as a user reads it, presses the keys in it.</summary>
-    Function Answer(ByVal Title As String, ByVal Keys As String) As Process
-        Dim Search = "search --sync --onlyvisible --limit 1 --name ""^" & Title & "$"" "
-        Return Process.Start("xdotool", Search & "sleep 1 " & Search & "windowfocus --sync key --delay 200 " & Keys)
+    ''' <summary>Runs xdotool, for ten seconds at most, and gives what it prints.</summary>
+    Private Function Xdotool(ByVal Arguments As String) As String
+        Dim Run = Process.Start(New ProcessStartInfo("timeout", "10 xdotool " & Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Xdotool = Run.StandardOutput.ReadToEnd()
+        Run.WaitForExit()
     End Function
 
-    ''' <summary>Answers each box in turn; fails when one does not come within thirty seconds.</summary>
+    ''' <summary>Answers the boxes with the title in turn: each is read for a second, then its keys are
+    ''' pressed, again while it still stands, since Mono can lose a press. Fails when a box does not
+    ''' come, or does not go, within thirty seconds.</summary>
     Sub AnswerEach(ByVal Title As String, ByVal Answers As String())
+        Dim Visible = Function() Xdotool("search --onlyvisible --name ""^" & Title & "$""").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         For Each Keys In Answers
-            Dim Answering = Answer(Title, Keys)
-            Dim Answered = Answering.WaitForExit(30000)
-            If Not Answered Then Answering.Kill()
-            Assert.True(Answered)
+            Dim Watch = Stopwatch.StartNew()
+            Dim Box = Visible().FirstOrDefault()
+            While Box Is Nothing AndAlso Watch.Elapsed.TotalSeconds < 30
+                Threading.Thread.Sleep(100)
+                Box = Visible().FirstOrDefault()
+            End While
+            Assert.NotNull(Box)
+            While Visible().Contains(Box) AndAlso Watch.Elapsed.TotalSeconds < 30
+                Xdotool("sleep 1 windowfocus --sync " & Box & " key --delay 200 " & Keys)
+                Threading.Thread.Sleep(500)
+            End While
+            Assert.DoesNotContain(Box, Visible())
         Next
     End Sub
 
