@@ -35,11 +35,11 @@ Public Class PackingTests
     Public Sub Dir_Compiler_Packs_A_Folder_To_A_File_And_Unpacks_The_Same_Tree()
         Dim Root = Temp.NewFolder()
         Dim Source = Root & "source\"
-        Directory.CreateDirectory(Source & "sub")
+        Directory.CreateDirectory(Source & "süb")
         File.WriteAllText(Source & "a.txt", "hello")
         File.WriteAllBytes(Source & "empty.bin", New Byte() {})
         Dim Binary As Byte() = {0, 1, 0, 255, 0, 62, 0}
-        File.WriteAllBytes(Source & "sub\b.bin", Binary)
+        File.WriteAllBytes(Source & "süb\b.bin", Binary)
 
         Dim Packer As New Dir_Compiler
         Packer.CompileDirData(Source, Root & "packed.dat")
@@ -48,7 +48,7 @@ Public Class PackingTests
 
         Assert.Equal("hello", File.ReadAllText(Root & "out\a.txt"))
         Assert.Empty(File.ReadAllBytes(Root & "out\empty.bin"))
-        Assert.Equal(Binary, File.ReadAllBytes(Root & "out\sub\b.bin"))
+        Assert.Equal(Binary, File.ReadAllBytes(Root & "out\süb\b.bin"))
         Assert.Equal(3, Directory.GetFiles(Root & "out", "*", SearchOption.AllDirectories).Length)
     End Sub
 End Class

@@ -24,8 +24,8 @@ Public Class Dir_Compiler
     End Function
 
     Private Function AddMetaData(ByVal Text As String, ByVal InData() As Byte) As Byte()
-        Dim TempByteArr(Text.Length + InData.Length - 1) As Byte
-        Dim TempByteArr_2() As Byte = System.Text.Encoding.ASCII.GetBytes(Text)
+        Dim TempByteArr(System.Text.Encoding.UTF8.GetByteCount(Text) + InData.Length - 1) As Byte
+        Dim TempByteArr_2() As Byte = System.Text.Encoding.UTF8.GetBytes(Text)
         Array.Copy(TempByteArr_2, TempByteArr, TempByteArr_2.Length)
         Array.Copy(InData, 0, TempByteArr, TempByteArr_2.Length, InData.Length)
         Return TempByteArr
@@ -43,7 +43,7 @@ Public Class Dir_Compiler
                 DecompileDirData(TempByteArr, OutputLoc)
             Else
                 Dim TempString As String = GetName(TempByteArr)
-                My.Computer.FileSystem.WriteAllBytes(OutputLoc & TempString, TempByteArr, False)
+                My.Computer.FileSystem.WriteAllBytes(InsideOf(OutputLoc, TempString), TempByteArr, False)
             End If
         Next
     End Sub
@@ -51,7 +51,7 @@ Public Class Dir_Compiler
     Private Sub DecompileDirData(ByVal InData() As Byte, ByVal Loc As String)
         Dim DC As New Data_Compiler
         Dim TempString As String = GetName(InData)
-        Loc &= TempString & "\"
+        Loc = InsideOf(Loc, TempString) & "\"
         My.Computer.FileSystem.CreateDirectory(Loc)
         DC.Decompile(InData)
         For i As Integer = 0 To DC.GetLength - 1
@@ -60,7 +60,7 @@ Public Class Dir_Compiler
                 DecompileDirData(ByteArr, Loc)
             Else
                 Dim TempString2 As String = GetName(ByteArr)
-                My.Computer.FileSystem.WriteAllBytes(Loc & TempString2, ByteArr, False)
+                My.Computer.FileSystem.WriteAllBytes(InsideOf(Loc, TempString2), ByteArr, False)
             End If
         Next
     End Sub
@@ -76,10 +76,16 @@ Public Class Dir_Compiler
         Next
         Dim TempByteArr2(TempLong - 2) As Byte
         Array.Copy(InData, TempByteArr2, TempLong - 1)
-        GetName = New String(System.Text.Encoding.ASCII.GetChars(TempByteArr2))
+        GetName = New String(System.Text.Encoding.UTF8.GetChars(TempByteArr2))
         ReDim TempByteArr(InData.Length - TempLong - 1)
         Array.Copy(InData, TempLong, TempByteArr, 0L, InData.Length - TempLong)
         InData = TempByteArr
+    End Function
+
+    ' Names come from the package; one that leads out of Loc, such as "..\x", is refused.
+    Private Function InsideOf(ByVal Loc As String, ByVal Name As String) As String
+        If Not IO.Path.GetFullPath(Loc & Name).StartsWith(IO.Path.GetFullPath(Loc), StringComparison.Ordinal) Then Throw New ApplicationException("Invalid name in package: " & Name)
+        Return Loc & Name
     End Function
 
     Private Function DirCheck(ByRef InData() As Byte) As Boolean
