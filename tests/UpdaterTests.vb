@@ -50,11 +50,26 @@ Public Class UpdaterTests
         File.WriteAllText(Root & "package\readme.txt", "no setup here")
         Dim Server As Process = Nothing
         Try
-            Dim VersionFile = Publish(Root, "2.0", Server)
-            Call New Updater().Start(Root & "work\", "Demo", VersionFile, "1.0")
+            Dim VersionFile = Publish(Root, "10", Server)
+            Call New Updater().Start(Root & "work\", "Demo", VersionFile, "9")
             ' Yes to the download, then OK to "Can't find the Setup file".
             Ui.AnswerEach("ImageSteganography", {"space", "space"})
             Assert.Equal("no setup here", File.ReadAllText(Root & "work\Unpack\readme.txt"))
+        Finally
+            Server.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub A_Version_File_That_Cannot_Be_Downloaded_Is_Said_So()
+        Dim Root = Temp.NewFolder()
+        Directory.CreateDirectory(Root & "package")
+        Dim Server As Process = Nothing
+        Try
+            Dim VersionFile = Publish(Root, "2.0", Server)
+            Call New Updater().Start(Root & "work\", "Demo", VersionFile & ".missing", "1.0")
+            Ui.AnswerEach("ImageSteganography", {"space"})
+            Assert.Empty(Directory.GetFiles(Root & "work\Download"))
         Finally
             Server.Kill()
         End Try

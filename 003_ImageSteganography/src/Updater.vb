@@ -24,11 +24,26 @@ Public Class Updater
         Dim SR As New IO.StreamReader(DownloadDir & "Ver.txt")
         New_Version = SR.ReadLine
         DataURL = SR.ReadLine
-        If New_Version > Curr_Ver Then e.Result = True
+        SR.Close()
+        If IsNewer(New_Version, Curr_Ver) Then e.Result = True
     End Sub
 
+    ''' <summary>Compares the versions part by part as numbers, so 10 is newer than 9 and 1.10 than 1.9.</summary>
+    Private Function IsNewer(ByVal NewVer As String, ByVal CurrVer As String) As Boolean
+        Dim NewParts() As String = Split(NewVer, ".")
+        Dim CurrParts() As String = Split(CurrVer, ".")
+        For i As Integer = 0 To Math.Max(NewParts.Length, CurrParts.Length) - 1
+            Dim NewPart As Double = If(i < NewParts.Length, Val(NewParts(i)), 0)
+            Dim CurrPart As Double = If(i < CurrParts.Length, Val(CurrParts(i)), 0)
+            If NewPart <> CurrPart Then Return NewPart > CurrPart
+        Next
+        Return False
+    End Function
+
     Private Sub Check_BW_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles Check_BW.RunWorkerCompleted
-        If Not e.Cancelled Then
+        If e.Error IsNot Nothing Then
+            MsgBox("Can't download the version file." & vbCrLf & "Please try again later.")
+        ElseIf Not e.Cancelled Then
             Dim NewVerAvailable As Boolean = e.Result
             If NewVerAvailable Then
                 If MsgBox(Prog_Name & " " & New_Version & " is available." & vbCrLf & "Would you like to download it?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then Processing_BW.RunWorkerAsync()
