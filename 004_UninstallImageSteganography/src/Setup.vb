@@ -12,10 +12,10 @@ Public Class Setup
 
     Public Sub New(Program_Name As String, Optional Home_Dir As String = "")
 
-        ' On Vista and 7 the roaming root sits one level deeper (Roaming under AppData), so one
-        ' more parent reaches the profile. Only these two OS names set Win7; any other name takes
-        ' the older Start Menu layout.
-        If My.Computer.Info.OSFullName.Contains("Windows 7") Or My.Computer.Info.OSFullName.Contains("Windows Vista") Then
+        ' From Vista on (Windows NT 6.0 and later) the roaming root sits one level deeper (Roaming
+        ' under AppData), so one more parent reaches the profile. Older Windows and other systems
+        ' take the older Start Menu layout.
+        If Environment.OSVersion.Platform = PlatformID.Win32NT And Environment.OSVersion.Version.Major >= 6 Then
             UserData = GetParentDir(UserData) & "\"
             Win7 = True
         End If

@@ -15,11 +15,18 @@ Public Class UIS_Win
         If MsgBox("Are you Sure you want to Uninstall " & AppName & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             ' Running copies are killed first so their files are not locked during deletion.
             StopProcesses()
+            ' The program ends when the uninstall has finished (Setup_Loader_UnInstall_Finish).
             Setup_Loader.Uninstall_Async()
-            MsgBox("Uninstall Successful!")
+            Exit Sub
         End If
         Application.Exit()
 
+    End Sub
+
+    Private Sub Setup_Loader_UnInstall_Finish(ByVal Successful As Boolean) Handles Setup_Loader.UnInstall_Finish
+        ' A failed uninstall has already said so (Setup.Uninstall_BW_DoWork).
+        If Successful Then MsgBox("Uninstall Successful!")
+        Application.Exit()
     End Sub
 
     Public Sub StopProcesses()
@@ -28,7 +35,7 @@ Public Class UIS_Win
         Proc = Process.GetProcesses
         For Each AProc In Proc
             ' ProcessName has no ".exe" and must equal AppName exactly.
-            If AProc.ProcessName = AppName Then AProc.Kill()
+            If AProc.ProcessName = AppName Then AProc.Kill() : AProc.WaitForExit()
         Next
     End Sub
 End Class
