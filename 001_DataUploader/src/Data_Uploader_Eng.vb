@@ -22,8 +22,14 @@ Public Class Data_Uploader_Eng
             SmtpServ.Credentials = New System.Net.NetworkCredential("senddata@mail.example", "YOUR_SMTP_PASSWORD")
             SmtpServ.EnableSsl = True
 
-            ' Send blocks until the server replies, and its exceptions reach the caller.
-            SmtpServ.Send(MuhMail)
+            ' Send blocks until the server replies, and its exceptions reach the caller; the mail,
+            ' its attachments and the connection are released either way.
+            Try
+                SmtpServ.Send(MuhMail)
+            Finally
+                MuhMail.Dispose()
+                SmtpServ.Dispose()
+            End Try
         End If
     End Sub
 End Class

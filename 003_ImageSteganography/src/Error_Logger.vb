@@ -9,13 +9,13 @@ Public Class Error_Logger
         Try
             Dim TodayDate As String = My.Computer.Clock.LocalTime.ToShortDateString
             Dim TodayTime As String = My.Computer.Clock.LocalTime.ToLongTimeString
-            Dim ErrWrite As New System.IO.StreamWriter(Loc, True)
-            ErrWrite.WriteLine("<" & Name & " - " & Version & "><" & TodayDate & ", " & TodayTime & ">")
-            ErrWrite.WriteLine("")
-            ErrWrite.WriteLine(Ex.ToString)
-            ErrWrite.WriteLine("")
-            ErrWrite.Close()
-            ErrWrite.Dispose()
+            Using ErrWrite As New System.IO.StreamWriter(Loc, True)
+                ErrWrite.WriteLine("<" & Name & " - " & Version & "><" & TodayDate & ", " & TodayTime & ">")
+                ErrWrite.WriteLine("")
+                ErrWrite.WriteLine(Ex.ToString)
+                ErrWrite.WriteLine("")
+                ErrWrite.Close()
+            End Using
         Catch ex2 As Exception
         End Try
     End Sub

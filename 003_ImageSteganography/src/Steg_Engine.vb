@@ -31,6 +31,8 @@ Public Class Steg_Engine
         Catch ex As Exception
             RaiseEvent Report_Error(ex)
             Return Nothing
+        Finally
+            StartTimer(False)
         End Try
     End Function
     Public Sub Encode_Async(ByVal Data As Byte(), ByVal InImage As Bitmap, ByVal CodingType As Steg_Type, Optional ByVal ReportProgress As Boolean = False)
@@ -67,6 +69,8 @@ Public Class Steg_Engine
         Catch ex As Exception
             RaiseEvent Report_Error(ex)
             Return Nothing
+        Finally
+            StartTimer(False)
         End Try
     End Function
     Public Sub Decode_Async(ByVal InImage1 As Bitmap, ByVal CodingType As Steg_Type, Optional ByVal InImage2 As Bitmap = Nothing, Optional ByVal ReportProgress As Boolean = False)
@@ -224,9 +228,9 @@ Public Class Steg_Engine
     End Function
     Private Function Enlarge(ByVal Data() As Byte, ByVal InImage As Bitmap) As Bitmap
         If Data.Length + 1 > InImage.Width * InImage.Height * 3 Then Throw New ApplicationException("Data Array too large; use larger image")
-        Dim DiffImage1 As New Bitmap(InImage.Width, InImage.Height)
-        Dim DiffImage2 As New Bitmap(InImage.Width, InImage.Height)
-        Dim DiffImage3 As New Bitmap(InImage.Width, InImage.Height)
+        Dim DiffImage1 As Bitmap
+        Dim DiffImage2 As Bitmap
+        Dim DiffImage3 As Bitmap
         Array.Resize(Data, Data.Length + 1)
         Data(Data.Length - 1) = 1
         If Data.Length <= InImage.Width * InImage.Height Then
@@ -324,6 +328,10 @@ Public Class Steg_Engine
         Dim Temp3() As Byte = Diff(InImageHalf1, InImageHalf4)
         If Cancel Then Return Nothing
         Dim PixelCount As Long = InImageHalf1.Width * InImageHalf1.Height
+        InImageHalf1.Dispose()
+        InImageHalf2.Dispose()
+        InImageHalf3.Dispose()
+        InImageHalf4.Dispose()
         Dim OutArray(PixelCount * 3) As Byte
         Array.Copy(Temp1, OutArray, Temp1.Length)
         Array.Copy(Temp2, 0, OutArray, PixelCount, Temp2.Length)
