@@ -14,7 +14,6 @@ Public Class Error_Logger
                 ErrWrite.WriteLine("")
                 ErrWrite.WriteLine(Ex.ToString)
                 ErrWrite.WriteLine("")
-                ErrWrite.Close()
             End Using
         Catch ex2 As Exception
         End Try
