@@ -39,8 +39,6 @@ Public Class Data_Compiler
 
     Public Function Compile() As Byte()
         Dim TempByteArr() As Byte = BitConverter.GetBytes(IndexCount)
-        Dim TempLong As ULong = Data.Length
-        TempLong += 2 + 8 * IndexCount
         Array.Resize(TempByteArr, 2 + 8 * IndexCount)
         Dim Num As Long = 2
         For i As Short = 0 To IndexCount - 1

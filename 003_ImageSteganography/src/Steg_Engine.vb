@@ -276,7 +276,6 @@ Public Class Steg_Engine
             Array.Copy(MainData, Temp1, MainData.Length)
             Array.Resize(Temp1, MainData.Length)
         End If
-        Dim Temp2_Count As Long = 0
         If MainData.Length > Temp1.Length Then
             If MainData.Length < Temp1.Length * 2 Then
                 Array.Copy(MainData, Temp1.Length, Temp2, 0, MainData.Length - Temp1.Length)
@@ -286,7 +285,6 @@ Public Class Steg_Engine
         Else
             Array.Resize(Temp2, 0)
         End If
-        Dim Temp3_Count As Long = 0
         If MainData.Length > Temp1.Length * 2 Then
             If MainData.Length < Temp1.Length * 3 Then
                 Array.Copy(MainData, Temp1.Length * 2, Temp3, 0, MainData.Length - Temp1.Length * 2)
