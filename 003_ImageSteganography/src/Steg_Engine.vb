@@ -177,7 +177,7 @@ Public Class Steg_Engine
         If Data.Length > InImage.Height * InImage.Width Then Throw New ApplicationException("Data Array too large; use larger image")
         Diff = New Bitmap(InImage)
         For y = 0 To InImage.Height - 1
-            If Diff_ReportProg Then ReportThreadProgress(CDbl(y) / InImage.Height * 100) Else EnlargeProg(CDbl(y) / InImage.Height * 20)
+            If Diff_ReportProg Then ReportThreadProgress(y / InImage.Height * 100) Else EnlargeProg(y / InImage.Height * 20)
             If Cancel Then Return Nothing
             For x = 0 To InImage.Width - 1
                 If Counter < Data.Length Then
@@ -203,7 +203,7 @@ Public Class Steg_Engine
         Dim Last_Counter As Long = 0
         Dim OutData(InImage1.Height * InImage1.Width) As Byte
         For y = 0 To InImage1.Height - 1
-            If Diff_ReportProg Then ReportThreadProgress(CDbl(y) / InImage1.Height * 100) Else EnlargeProg(CDbl(y) / InImage1.Height * 20)
+            If Diff_ReportProg Then ReportThreadProgress(y / InImage1.Height * 100) Else EnlargeProg(y / InImage1.Height * 20)
             If Cancel Then Return Nothing
             For x = 0 To InImage1.Width - 1
                 Dim C1, C2 As Color
@@ -255,7 +255,7 @@ Public Class Steg_Engine
         Dim OutImagePixelCount_X As Long = 0
         Dim OutImagePixelCount_Y As Long = 0
         For OutY = 0 To OutImage.Height - 1 Step 2
-            If ReportProg Then EnlargeProg(CDbl(OutY) / OutImage.Height * 40)
+            If ReportProg Then EnlargeProg(OutY / OutImage.Height * 40)
             If Cancel Then Return Nothing
             For OutX = 0 To OutImage.Width - 1 Step 2
                 OutImage.SetPixel(OutX, OutY, InImage.GetPixel(OutImagePixelCount_X, OutImagePixelCount_Y))
@@ -304,7 +304,7 @@ Public Class Steg_Engine
         Dim LineCount As Long = 0
         EnlargePercent = 0
         For NewY = 0 To InImage.Height - 1 Step 2
-            If ReportProg Then EnlargeProg(CDbl(NewY) / InImage.Height * 40)
+            If ReportProg Then EnlargeProg(NewY / InImage.Height * 40)
             If Cancel Then Return Nothing
             For NewX = 0 To InImage.Width - 1 Step 2
                 InImageHalf1.SetPixel(OutImagePixelCount, LineCount, InImage.GetPixel(NewX, NewY))
