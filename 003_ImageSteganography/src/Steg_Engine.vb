@@ -188,14 +188,12 @@ Public Class Steg_Engine
                 End If
             Next
         Next
-        Exit Function
     End Function
     Private Function Gen_Colour(ByVal InByte As Byte, ByVal InColour As Color) As Color
         Dim R_Val, B_Val As Byte
         If InColour.R < 128 Then R_Val = InColour.R + InByte Mod 16 Else R_Val = InColour.R - InByte Mod 16
         If InColour.B < 128 Then B_Val = InColour.B + ((InByte - (InByte Mod 16)) / 16) Else B_Val = InColour.B - ((InByte - (InByte Mod 16)) / 16)
         Gen_Colour = Color.FromArgb(R_Val, InColour.G, B_Val)
-        Exit Function
     End Function
     Private Function Diff(ByVal InImage1 As Bitmap, ByVal InImage2 As Bitmap, Optional ByVal AutoTrim As Boolean = True) As Byte()
         If Not InImage1.Height = InImage2.Height Or Not InImage1.Width = InImage2.Width Then Throw New ApplicationException("Images different sizes")
