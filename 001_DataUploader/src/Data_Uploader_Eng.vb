@@ -9,11 +9,11 @@ Public Class Data_Uploader_Eng
         If Not My.Computer.Network.IsAvailable Then
             MsgBox("You are not connected to the Internet")
         Else
-            Dim MuhMail As New System.Net.Mail.MailMessage("senddata@mail.example", "developer@mail.example", Subject, InText)
+            Dim Message As New System.Net.Mail.MailMessage("senddata@mail.example", "developer@mail.example", Subject, InText)
 
             If Attachments.Length > 0 Then
-                For Each ments As System.Net.Mail.Attachment In Attachments
-                    MuhMail.Attachments.Add(ments)
+                For Each Attachment As System.Net.Mail.Attachment In Attachments
+                    Message.Attachments.Add(Attachment)
                 Next
             End If
 
@@ -25,9 +25,9 @@ Public Class Data_Uploader_Eng
             ' Send blocks until the server replies, and its exceptions reach the caller; the mail,
             ' its attachments and the connection are released either way.
             Try
-                SmtpServ.Send(MuhMail)
+                SmtpServ.Send(Message)
             Finally
-                MuhMail.Dispose()
+                Message.Dispose()
                 SmtpServ.Dispose()
             End Try
         End If
