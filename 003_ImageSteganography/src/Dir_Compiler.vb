@@ -24,8 +24,8 @@ Public Class Dir_Compiler
     End Function
 
     Private Function AddMetaData(ByVal Text As String, ByVal InData() As Byte) As Byte()
-        Dim TempByteArr(System.Text.Encoding.UTF8.GetByteCount(Text) + InData.Length - 1) As Byte
         Dim TempByteArr_2() As Byte = System.Text.Encoding.UTF8.GetBytes(Text)
+        Dim TempByteArr(TempByteArr_2.Length + InData.Length - 1) As Byte
         Array.Copy(TempByteArr_2, TempByteArr, TempByteArr_2.Length)
         Array.Copy(InData, 0, TempByteArr, TempByteArr_2.Length, InData.Length)
         Return TempByteArr
